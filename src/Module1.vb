@@ -89,6 +89,7 @@ Module Module1
         update_last()
 
         For Each a In My.Application.CommandLineArgs
+            process_command(a)
         Next
 
         While True ' loop till program termination in subroutine process_command
