@@ -842,7 +842,7 @@ Module Module1
             Console.Write("ROM modified. Save as " & Chr(34) & destpath & "\" & strip_filename(high_rom_filename) & Chr(34) & " (y or n)?")
             a = Console.ReadLine()
             If a = "y" Then
-                gen_hex(destpath & "\" & high_rom_filename, rom_start_addr)
+                gen_hex(destpath & "\" & strip_filename(high_rom_filename), rom_start_addr)
             Else
                 Console.WriteLine("Build terminated.")
                 Exit Sub
@@ -1598,7 +1598,7 @@ Module Module1
             copy_line(73)
         Else
             ' Replaces temp(73) with a version that picks pin_inb or pin_in by ctr[14] and ctr[5].
-            Print(1, "      dly <= {ctr[30] ? (ctr[14] ? pin_inb[ctr[13:9]] : pin_in[ctr[13:9]]) : dly[0], (ctr[5] ? pin_inb[ctr[4:0]] : pin_in[ctr[4:0]])};" & code_comment & marker & reason)
+            Print(1, "      dly <= {ctr[30] ? (ctr[14] ? pin_inb[ctr[13:9]] : pin_in[ctr[13:9]]) : dly[0], (ctr[5] ? pin_inb[ctr[4:0]] : pin_in[ctr[4:0]])};" & code_comment & marker & reason & vbCrLf)
         End If
         copy_line(74, 105)
         ' generate for portb
@@ -1856,7 +1856,7 @@ Module Module1
         ' The ROM address is recomputed from the saved size so the replayed loadhex places the
         ' image where the romsize line expects it. Example: romsize 4 gives F000.
         rom_address = (65536 - (high_rom_size * 1024))
-        Print(1, "loadhex " & destpath & "\" & high_rom_filename & " " & Hex(rom_address) & vbCrLf)
+        Print(1, "loadhex " & destpath & "\" & strip_filename(high_rom_filename) & " " & Hex(rom_address) & vbCrLf)
         Print(1, "ver " & version.ToString & vbCrLf)
         Print(1, "cls" & vbCrLf)
         Print(1, "=" & vbCrLf)
