@@ -773,6 +773,7 @@ Module Module1
             high_rom_size = 4
             custom_rom = True
         End If
+        rom_address = calc_rom_address()
 
     End Sub
 
