@@ -352,9 +352,9 @@ Module Module1
 
             Case Else ' check if project file name was entered or unknown command
                 ' Any unrecognised word is tried as a project name with .p1v added, checked in the
-                ' current directory.
+                ' source folder, where load_project opens it.
                 a(0) &= ".p1v"
-                If Not My.Computer.FileSystem.FileExists(a(0)) Then
+                If Not My.Computer.FileSystem.FileExists(sourcepath & "\" & a(0)) Then
                     Console.WriteLine("??? Unknown command  ???")
                     f = False ' flag unknown command
                 Else
@@ -1840,7 +1840,7 @@ Module Module1
             End If
         End If
         ' create/overwrite file
-        FileOpen(1, fname, OpenMode.Output)
+        FileOpen(1, pp, OpenMode.Output)
         Print(1, "target " & target.ToString & vbCrLf)
         Print(1, "cogs " & cogs.ToString & vbCrLf)
         Print(1, "video" & " " & sw_stat(video) & vbCrLf)

@@ -215,7 +215,7 @@ Module Tests
     Sub j8_paths()
         Dim dir = layout("j8")
         Dim other = layout("j8o")
-        Dim r = run(dir, "src " & other, "dest " & other & "/out", "path", "build", "bye").Split(">"c)
+        Dim r = run(dir, "src " & other, "dest " & other & "/out", "path", "build", "cogs 3", "save p8", "cogs 5", "p8", "bye").Split(">"c)
         has(r(1), "Source path : " & other)
         has(r(2), "Destination : " & other & "/out")
         has(r(3), "Source path : " & other, "Destinarion path : " & other & "/out")
@@ -223,5 +223,8 @@ Module Tests
         If Not File.Exists(other & "/_top.txt") OrElse Not File.Exists(other & "/out/dig.v") OrElse File.Exists(dir & "/_top.txt") Then
             Throw New Exception("build did not use the paths")
         End If
+        If Not File.Exists(other & "/p8.p1v") OrElse File.Exists(dir & "/p8.p1v") Then Throw New Exception("save did not use the source path")
+        has(r(8), "Cogs = 3")
+        lacks(r(8), "Could not find", "Unknown command")
     End Sub
 End Module
