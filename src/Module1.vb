@@ -157,7 +157,7 @@ Module Module1
 
             Case "romsize"
                 If a.Length = 2 Then
-                    high_rom_size = a(1)
+                    high_rom_size = Val(a(1))
                     ' Example: romsize 16 gives 65536 - 16384 = $C000, and romsize 4 gives $F000.
                     rom_address = (65536 - (high_rom_size * 1024))
                     last_rom_size = -1
@@ -210,7 +210,7 @@ Module Module1
                     Case 0
                         load_hex(a(1), &HC000)
                     Case 1
-                        load_hex(a(1), "&h" & a(2))
+                        load_hex(a(1), Val("&h" & a(2) & "&"))
                 End Select
 
             Case "cogs"
@@ -238,13 +238,13 @@ Module Module1
 
             Case "mul" ' set pll multiply value
                 If a.Length = 2 Then
-                    pll_multiplier = a(1)
+                    pll_multiplier = Val(a(1))
                     last_mul = -1
                 End If
 
             Case "div" ' set pll divider value
                 If a.Length = 2 Then
-                    pll_divider = a(1)
+                    pll_divider = Val(a(1))
                     last_div = -1
                 End If
 
@@ -288,7 +288,7 @@ Module Module1
                         Dim start_addr As Integer = get_dest(a(1))
                         ' The end address is always hex; symbolic names are accepted only for the
                         ' start.
-                        Dim finish_addr As Integer = "&h" & a(2)
+                        Dim finish_addr As Integer = Val("&h" & a(2) & "&")
                         dump(start_addr, finish_addr)
                 End Select
 
@@ -375,7 +375,7 @@ Module Module1
     ''' </summary>
     Private Sub build_text(ByVal s As Array)
         ' write the text characters into the rom image from the start address
-        Dim a As Integer = CInt("&h" + s(1)) - 1
+        Dim a As Integer = Val("&h" + s(1) + "&") - 1
         If s.Length > 3 Then
             For x = 3 To (s.Length - 1)
                 s(2) = s(2) & " " + s(x)
@@ -397,7 +397,8 @@ Module Module1
         ElseIf s = "runner" Then
             Return &HFF80
         Else
-            Return "&h" & s
+            ' Val reads text that is not hex as 0; the & suffix keeps $8000-$FFFF positive.
+            Return Val("&h" & s & "&")
         End If
     End Function
 
@@ -447,7 +448,7 @@ Module Module1
         fname_ = LCase(fname)
         If Not fname_.EndsWith(".hex") Then fname_ &= ".hex"
         fname_ = destpath & "\" & fname_
-        gen_hex(fname_, sa)
+        If Not gen_hex(fname_, sa) Then Exit Sub
         high_rom_filename = fname_
         custom_rom = True
     End Sub
@@ -697,7 +698,7 @@ Module Module1
         If pll_divider And pll_divider Then
             ' Assumes a 50 MHz input clock. Example: mul 16, div 5 gives 50e6 * 16 / 5 = 160 MHz,
             ' and 80 MHz is shown as the half value.
-            dum1 = (50000000 * pll_multiplier) / pll_divider
+            dum1 = (50000000L * pll_multiplier) / pll_divider
             dum1 = dum1 / 1000000
         End If
 
@@ -755,14 +756,6 @@ Module Module1
         End Select
 
         ' These run after the hub size check, so they see only a valid size.
-        If hub_ram > 32 Then
-            char_rom = 0
-        End If
-
-        If hub_ram > 48 Then
-            high_rom_size = 4
-        End If
-
         If hub_ram > 32 And char_rom Then
             Console.WriteLine("Char ROM disabled to fit hub ram")
             char_rom = 0
@@ -772,6 +765,14 @@ Module Module1
             Console.WriteLine("Hugh ROM size reduced to 4K to fit hub ram")
             high_rom_size = 4
             custom_rom = True
+        End If
+
+        If hub_ram > 32 Then
+            char_rom = 0
+        End If
+
+        If hub_ram > 48 Then
+            high_rom_size = 4
         End If
         rom_address = calc_rom_address()
 
@@ -843,7 +844,7 @@ Module Module1
             Console.Write("ROM modified. Save as " & Chr(34) & destpath & "\" & strip_filename(high_rom_filename) & Chr(34) & " (y or n)?")
             a = Console.ReadLine()
             If a = "y" Then
-                gen_hex(destpath & "\" & strip_filename(high_rom_filename), rom_start_addr)
+                If Not gen_hex(destpath & "\" & strip_filename(high_rom_filename), rom_start_addr) Then Exit Sub
             Else
                 Console.WriteLine("Build terminated.")
                 Exit Sub
@@ -851,14 +852,14 @@ Module Module1
         End If
 
         ' copy required files
-        copyfile("tim.tdf")
-        copyfile("tim.inc")
-        copyfile("cog_alu.v")
-        copyfile("cog_ram.v")
-        copyfile("cog_vid.v")
+        If Not copyfile("tim.tdf") Then Exit Sub
+        If Not copyfile("tim.inc") Then Exit Sub
+        If Not copyfile("cog_alu.v") Then Exit Sub
+        If Not copyfile("cog_ram.v") Then Exit Sub
+        If Not copyfile("cog_vid.v") Then Exit Sub
         ' The stock ROM file is copied only when no custom image replaces it.
-        If Not custom_rom Then copyfile("unscrambled.hex")
-        If video Then copyfile("hub_rom_low.hex")
+        If Not custom_rom AndAlso Not copyfile("unscrambled.hex") Then Exit Sub
+        If video AndAlso Not copyfile("hub_rom_low.hex") Then Exit Sub
 
         Try ' create change log file 
             FileOpen(2, destpath & "\change_log.txt", OpenMode.Output)
@@ -866,14 +867,15 @@ Module Module1
             Console.WriteLine(emsg & ex.Message)
             Exit Sub
         End Try
+        reset_last()
         Print(2, p1_config("** ") & vbCrLf)
 
-        If Not build_top() Then Exit Sub
-        If Not build_dig() Then Exit Sub
-        If Not build_cog() Then Exit Sub
-        If Not build_cog_ctr() Then Exit Sub
-        If Not build_hub_mem() Then Exit Sub
-        If Not build_hub() Then Exit Sub
+        If Not build_top() Then FileClose(2) : Exit Sub
+        If Not build_dig() Then FileClose(2) : Exit Sub
+        If Not build_cog() Then FileClose(2) : Exit Sub
+        If Not build_cog_ctr() Then FileClose(2) : Exit Sub
+        If Not build_hub_mem() Then FileClose(2) : Exit Sub
+        If Not build_hub() Then FileClose(2) : Exit Sub
 
         FileClose(2)
         Console.WriteLine("Build complete.")
@@ -958,8 +960,9 @@ Module Module1
     ''' <summary>
     ''' Writes the ROM image from sa to $FFFF as HEX records of 32 bytes each. The record address
     ''' restarts at 0 whatever sa is, so a 16K ROM gives 512 records and a 4K ROM gives 128.
+    ''' Returns False when the file cannot be created.
     ''' </summary>
-    Public Sub gen_hex(ByVal fname As String, ByVal sa As Integer)
+    Public Function gen_hex(ByVal fname As String, ByVal sa As Integer) As Boolean
         ' generate hub mem .hex file
         Dim total, check, aa, bb As Integer
         Dim cv, rom As String
@@ -1004,15 +1007,15 @@ Module Module1
             FileOpen(1, fname, OpenMode.Output)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
-            Exit Sub
+            Return False
         End Try
         Print(1, rom)
         FileClose(1)
         Console.Write(fname & " saved")
         Console.WriteLine(" in " & total.ToString & " bytes.")
+        Return True
 
-
-    End Sub
+    End Function
 
     Public Sub load_binary_file(ByVal fname As String, ByVal st As Integer)
         ' load pasm/spin binary image - incomplete.
@@ -1060,8 +1063,9 @@ Module Module1
         x1 = x1 * 4
         For x = 0 To ba.Length - (x1 + 1)
             If x + st > &HFFFF Then
-                bad_start = st + ba.Length - 1 - &HFFFF
+                bad_start = ba.Length - x1
                 rom_temp = bad_start.ToString & " bytes"
+                Console.WriteLine(fname & " truncated: " & rom_temp & " past $FFFF not loaded")
                 Exit For
             Else
                 rom_image(st + x) = ba(x1)
@@ -1176,7 +1180,7 @@ Module Module1
             modify_line(New String() {"io", "iob", "pin_in", "pin_inb", "pin[", "pinb[", "pin_out", "pin_outb", "pin_dir", "pin_dirb"}, 61, 67)
         End If
 
-        copy_line(67, 70) ' input clk
+        copy_line(68, 70) ' input clk
         ' invert cog leds for bemicro
         reason = "Invert cog leds"
         If invert_cog_leds Then
@@ -1234,7 +1238,7 @@ Module Module1
         copy_line(1, 39)
         reason = "PortB"
         modify_line(New String() {"pin_in", "pin_inb", "_out", "_outb", "dir", "dirb"}, 36, 39)
-        copy_line(39, 86)
+        copy_line(40, 86)
         reason = "PortB"
         If portb Then
             modify_line(New String() {"outx", "outxb", "dirx", "dirxb"}, 84, 86)
@@ -1347,7 +1351,7 @@ Module Module1
             modify_line(New String() {"setscl", "setphsc", "hF", "he"}, 305)
         End If
 
-        If counters > 2 Then
+        If counters > 3 Then
             reason = "counter d"
             modify_line(New String() {"setscl", "setctrd", "hF", "h1"}, 305)
             modify_line(New String() {"setscl", "setfrqd", "hF", "h3"}, 305)
@@ -1464,7 +1468,7 @@ Module Module1
         Else
             comment_line(383, 399)
         End If
-        copy_line(398, 423)
+        copy_line(400, 423)
         If portb Then
             reason = "PortB"
             modify_line(New String() {"pin_in", "pin_inb", "F2", "F3"}, 423)
@@ -1540,7 +1544,7 @@ Module Module1
             modify_line(New String() {"dira", "dirb", "_dir", "_dirb"}, 529)
         End If
 
-        copy_line(530, lx)
+        copy_line(531, lx)
 
         FileClose(1)
         Console.WriteLine(destpath & "\cog.v build OK")
@@ -1681,7 +1685,7 @@ Module Module1
         modify_line(New String() {"8192", (hubsize / 4).ToString, "$7FFF", "$" & Hex(hubsize - 1)}, 38, 39)
         hubsize = (hubsize / 4)
         modify_line(New String() {"8191", (hubsize - 1).ToString}, 40, 44)
-        copy_line(44, 49)
+        copy_line(45, 49)
         If hub_ram > 32 Then
             reason = "new high rom decode"
             ' For hubs above 32k, rom is the AND of a[13:s]. The bit range is a[13:12] for 48k,
@@ -1803,7 +1807,7 @@ Module Module1
         ' mem_q.
         comment_line(140, 148)
         Print(1, "wire [31:0] ramq    = mem_q; " & code_comment & marker & "no unscarable" & vbCrLf)
-        copy_line(148, lx)
+        copy_line(149, lx)
         FileClose(1)
         Console.WriteLine(destpath & "\hub.v build OK")
         Return True

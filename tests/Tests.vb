@@ -97,7 +97,7 @@ Module Tests
     End Sub
 
     Sub j3_settings_print_only_what_changed()
-        Dim r = run(layout("j3"), "target de2", "cogs 4", "mul 20", "video off", "leds maybe", "romsize 4", "rom myrom", "=", "bye").Split(">"c)
+        Dim r = run(layout("j3"), "target de2", "cogs 4", "mul 20", "video off", "leds maybe", "romsize 4", "rom myrom", "=", "mul 43", "mul x", "bye").Split(">"c)
         has(r(1), "Target : Terasic DE2-115", "Configuration device : EPCQ64")
         If r(2).Trim() <> "Cogs = 4" Then Throw New Exception("cogs 4 printed:" & vbLf & r(2))
         has(r(3), "PLL multipler = 20", "Clock frequency = 200 MHz (100 MHz)")
@@ -106,18 +106,21 @@ Module Tests
         has(r(6), "High ROM size = 4k ($F000 to $FFFF)")
         has(r(7), "Custom High_ROM filename : myrom.hex")
         has(r(8), "Target : Terasic DE2-115", "Cogs = 4", "Counters = 2", "Hub ram 32k", "PortB (64 I/O) is disabled", "PLL divider = 5", "Clock frequency = 200 MHz")
+        has(r(9), "PLL multipler = 43", "Clock frequency = 430 MHz")
+        has(r(10), "PLL multipler = 0")
     End Sub
 
     Sub j3_config_check_limits()
-        Dim r = run(layout("j3c"), "cogs 0", "cogs 9", "ctr 4", "hub 40", "hub 48", "hub 60", "video off", "ctr 6", "bye").Split(">"c)
+        Dim r = run(layout("j3c"), "cogs 0", "cogs 9", "ctr 4", "hub 40", "hub 48", "hub 60", "video off", "ctr 6", "build", "n", "bye").Split(">"c)
         has(r(1), "Minimum is 1 cog", "Cogs = 1")
         has(r(2), "Maximum is 8 cogs", "Cogs = 8")
         has(r(3), "Maximum of 2 counters per cog with Video enabled")
         has(r(4), "Invalid hub ram size")
         has(r(5), "Hub ram 48k", "Character rom is disabled")
         lacks(r(5), "High ROM size")
-        has(r(6), "Hub ram 60k", "High ROM size = 4k ($F000 to $FFFF)")
+        has(r(6), "Hub ram 60k", "High ROM size = 4k ($F000 to $FFFF)", "reduced to 4K to fit hub ram")
         has(r(8), "Maximum of 4 counters allowed per cog", "Counters = 4")
+        has(r(9), "ROM modified.")
     End Sub
 
     Sub j4_projects_save_replay_and_list()
@@ -138,7 +141,7 @@ Module Tests
         Dim dir = layout("j5")
         File.WriteAllBytes(dir & "/prog.binary", Text.Encoding.ASCII.GetBytes(StrDup(24, "h") & "BIN!DATA"))
         Dim r = run(dir, "loadhex " & dir & "/hub_rom_low e000", "dump e000 e00f", "loadbin " & dir & "/prog f000", "spin",
-                    "zspin", "text c100 hello world", "text f800 boot", "zboot", "runner", "dump f123", "zall", "dump", "bye").Split(">"c)
+                    "zspin", "text c100 hello world", "text f800 boot", "zboot", "runner", "dump f123", "zall", "dump", "dump c000 zz", "runner", "bye").Split(">"c)
         has(r(2), "E000: 53 74 61 6E 64 2D 69 6E 20 6C 6F 77 20 52 4F 4D Stand-in low ROM")
         has(r(4), "F000: 42 49 4E 21 44 41 54 41 00", "BIN!DATA")
         has(r(5), "F000: 42 49 4E 21 00 00 00 00 00")
@@ -151,18 +154,20 @@ Module Tests
         has(r(10), "F120:", "F210:")
         lacks(r(10), "F110:", "F220:")
         has(r(12), "C000: 00", "C100: 00 00 00", "FFF0: 00")
+        has(r(14), "FF80:")
     End Sub
 
     Sub j6_makerom_reads_back_the_same_bytes()
         Dim dir = layout("j6")
         Dim r = run(dir, "ver 7", "zall", "text c000 rom", "makerom myrom 16", "makerom small 4", "makerom myrom", "zall",
-                    "loadhex " & dir & "/test/myrom", "dump c000 c00f", "dump fff0 ffff", "bye").Split(">"c)
+                    "loadhex " & dir & "/test/myrom", "dump c000 c00f", "dump fff0 ffff", "dest " & dir & "/none", "makerom bad 16", "bye").Split(">"c)
         has(r(4), "Propeller Version updated", dir & "/test\myrom.hex saved in 16384 bytes.")
         has(r(5), "saved in 4096 bytes.")
         has(r(6), "Expecting FILENAME ROMSIZE")
         has(r(8), "@$C000 16384 bytes .. Ok")
         has(r(9), "C000: 72 6F 6D 00")
         has(r(10), "FFF0: 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 07")
+        lacks(r(12), "High_ROM filename")
         Dim lines = File.ReadAllLines(dir & "/test/myrom.hex")
         If lines.Length <> 513 OrElse lines(512) <> ":00000001FF" OrElse File.ReadAllLines(dir & "/test/small.hex").Length <> 129 Then
             Throw New Exception("wrong record count")
@@ -177,12 +182,13 @@ Module Tests
         For Each f In {"tim.tdf", "tim.inc", "cog_alu.v", "cog_ram.v", "cog_vid.v", "unscrambled.hex", "hub_rom_low.hex"}
             has(File.ReadAllText(t & f), File.ReadAllText(dir & "/" & f))
         Next
-        has(File.ReadAllText(t & "mytop.tdf"), "-- Cogs = 4", "line 9 subdesign mytop  -- <=- ", "multiply_by 20  -- <=- Clock speed", "divide_by 4  -- <=- Clock speed", "line 71 !core leds  -- <=- Invert cog leds")
-        has(File.ReadAllText(t & "dig.v"), "4 cogs  // <=- cogs")
-        has(File.ReadAllText(t & "cog.v"), "line 153 counters" & vbCrLf & "line 154 video", "assign  pin_out = (outa | ctra_pin_out | ctrb_pin_out | vid_pin_out) & dira;")
+        has(File.ReadAllText(t & "mytop.tdf"), "line 67 io pin_in pin[] pin_out pin_dir" & vbCrLf & "line 68", "-- Cogs = 4", "line 9 subdesign mytop  -- <=- ", "multiply_by 20  -- <=- Clock speed", "divide_by 4  -- <=- Clock speed", "line 71 !core leds  -- <=- Invert cog leds")
+        has(File.ReadAllText(t & "dig.v"), "4 cogs  // <=- cogs", "<=- PortB" & vbCrLf & "line 40")
+        has(File.ReadAllText(t & "cog.v"), "line 153 counters" & vbCrLf & "line 154 video", "line 399 video" & vbCrLf & "line 400", "assign  pin_out = (outa | ctra_pin_out | ctrb_pin_out | vid_pin_out) & dira;")
         has(File.ReadAllText(t & "cog_ctr.v"), "line 114 pll ~|  // <=- ~& changed to ~| (pll bug fix)")
-        has(File.ReadAllText(t & "hub_mem.v"), "line 38 12288 $BFFF", "line 40 12287", "wire rom = &a[13:12];", "// line 84 char rom", "// 4096 x 32 rom", "line 96 unscrambled.hex 4095")
+        has(File.ReadAllText(t & "hub_mem.v"), "line 38 12288 $BFFF", "line 40 12287", "wire rom = &a[13:12];", "// line 84 char rom", "// 4096 x 32 rom", "(48k)" & vbCrLf & "line 45", "line 96 unscrambled.hex 4095")
         has(File.ReadAllText(t & "hub.v"), "// line 140 ramq", "wire [31:0] ramq    = mem_q;")
+        lacks(File.ReadAllText(t & "hub.v") & File.ReadAllText(t & "cog.v"), "unscarable" & vbCrLf & "line 148", "line 530" & vbCrLf & "line 530")
         has(File.ReadAllText(t & "change_log.txt"), "File : mytop.tdf", "File : hub.v")
         has(File.ReadAllText(dir & "/_cog.txt"), " 527 |line 527 pin_out")
     End Sub
@@ -194,6 +200,9 @@ Module Tests
         lacks(r(3), "build OK")
         has(r(4), "unscrambled.hex saved in 16384 bytes.", "Build complete.")
         has(r(7), "C100: 61 62 63 00")
+        dir = layout("j7f")
+        Directory.CreateDirectory(dir & "/test/unscrambled.hex")
+        lacks(run(dir, "text c100 abc", "build", "y", "bye"), "Build complete.")
     End Sub
 
     Sub j7_builders_follow_portb_video_and_counters()
@@ -208,6 +217,9 @@ Module Tests
         has(cog, "line 188 pin_in pin_out pin_dir,  // <=- comma added", "// line 154 video  // <=- ", "video setctrc h0", "video setphsd",
             "line 362 ctrd phsd", "assign  pin_out = (outa | ctra_pin_out | ctrb_pin_out | ctrc_pin_out | ctrd_pin_out) & dira;",
             "assign  pin_outb = (outb | ctra_pin_outb | ctrb_pin_outb | ctrc_pin_outb | ctrd_pin_outb) & dirb;")
+        has(run(dir, "video off", "ctr 3", "build", "bye"), "Build complete.")
+        has(File.ReadAllText(t & "cog.v"), "video setctrc h0")
+        lacks(File.ReadAllText(t & "cog.v"), "setctrd")
         has(run(dir, "ctr 0", "build", "bye"), "Build complete.")
         has(File.ReadAllText(t & "cog.v"), "// line 153 counters  // <=- ", "// line 346 ctra", "// line 362 ctrb phsb", "assign  pin_out = (outa | vid_pin_out) & dira;")
     End Sub
