@@ -275,6 +275,7 @@ Module pin_manager
 
                                 result.AppendLine(":" + l(0))
                                 result.AppendLine(":" + l(1))
+                                FileClose(file_num)
                                 Return False
                             End If
                         Next
@@ -1699,11 +1700,12 @@ Module pin_manager
         Next
 
 
-        ' All 128 port numbers are scanned whatever ports are enabled. The free list therefore
-        ' runs 0-27, 32-127, then 1000-1007, which is 132 entries when nothing is assigned.
-        ' Allocation takes consecutive entries, so four pins started at Pa26 land on Pa26, Pa27,
-        ' Pb0 and Pb1.
+        ' Port B, C and D numbers are scanned only when that port is enabled. With all enabled
+        ' the free list runs 0-27, 32-127, then 1000-1007, which is 132 entries when nothing is
+        ' assigned. Allocation takes consecutive entries, so four pins started at Pa26 land on
+        ' Pa26, Pa27, Pb0 and Pb1.
         For i = 0 To 127
+            If (i > 31 And i < 64 And p1 = 0) Or (i > 63 And i < 96 And p2 = 0) Or (i > 95 And p3 = 0) Then Continue For
 
             re = False
             For j = 1 To toy_pin_count
@@ -1876,9 +1878,10 @@ Module pin_manager
             If sn1 <> -1 Then
                 For j = 1 To toy_pin_count
                     ' Compares against the stored name, which has no duplicate suffix, so a bare
-                    ' name frees every duplicate of that signal.
-                    If toy_pins(j).pin_name = UCase(px(1)) Then
-                        pins_removed += 1
+                    ' name frees every duplicate of that signal. NAME.n frees the record is_signal
+                    ' found.
+                    If toy_pins(j).pin_name = UCase(px(1)) Or j = sn1 Then
+                        If toy_pins(j).prop_pin <> -1 Then pins_removed += 1
                         toy_pins(j).prop_pin = -1
 
                     End If
@@ -1892,7 +1895,7 @@ Module pin_manager
                 For j = 1 To toy_pin_count
                     If toy_pins(j).owner = c Then
 
-                        pins_removed += 1
+                        If toy_pins(j).prop_pin <> -1 Then pins_removed += 1
                         toy_pins(j).prop_pin = -1
                     End If
                 Next
@@ -1989,13 +1992,13 @@ rem_pins_end:
                     Next
                 Next
 
-                ' The second pass walks the range again and hands out held records from the last
-                ' one back.
-                For j = p To q Step If(q < p, -1, 1)
-                    toy_pins(pins_on_hold(reps)).prop_pin = j
+                ' The second pass hands out held records from the last one back, each to the mirror
+                ' of its own pin in the range, so unassigned pins in the range are mirrored too.
+                Do While reps > 0
+                    toy_pins(pins_on_hold(reps)).prop_pin = p + q - toy_pins(pins_on_hold(reps)).prop_pin
                     result.AppendLine(port_pin(toy_pins(pins_on_hold(reps)).prop_pin) & " " & toy_pins(pins_on_hold(reps)).ToString)
                     reps -= 1
-                Next
+                Loop
 
             Else
                 If p = -1 Then
@@ -2075,8 +2078,8 @@ rem_pins_end:
 
     ''' <summary>
     ''' Renumbers every assigned pin from 0 upward in current pin order, closing gaps: Pa3, Pa9, Pb0
-    ''' become Pa0, Pa1, Pa2. Unassigned records sort first and are left alone. Port X pins sort
-    ''' last and are renumbered into the same low range.
+    ''' become Pa0, Pa1, Pa2, skipping the reserved Pa28-Pa31. Unassigned records sort first and are
+    ''' left alone. Port X pins sort last and are renumbered into the same low range.
     ''' </summary>
     Public Function compact_pins() As Boolean
         Dim p As Integer
@@ -2099,6 +2102,7 @@ rem_pins_end:
 
                 toy_pins(i).prop_pin = (free_starter)
                 free_starter += 1
+                If free_starter = 28 Then free_starter = 32
             End If
 
         Next
@@ -2146,8 +2150,8 @@ rem_pins_end:
                 ' left them.
                 collect_related_pins(index)
                 ' Writing starts at the second record, so each signal takes the pin of the one
-                ' before it and the first takes the last pin.
-                A = 2
+                ' before it and the first takes the last pin. A lone signal keeps its pin.
+                A = Math.Min(2, list_length)
                 For j = 1 To list_length
                     toy_pins(locations(A)).prop_pin = temp_list(j).prop_pin
                     A += 1
@@ -2333,10 +2337,10 @@ rem_pins_end:
         ' copy, so only the map goes between the braces.
         result.Clear()
         memory_map()
-        Print(1, "{{" & vbCrLf)
-        Print(1, result.ToString)
-        Print(1, "}}" & vbCrLf)
-        Print(1, vbCrLf)
+        Print(spin_file_num, "{{" & vbCrLf)
+        Print(spin_file_num, result.ToString)
+        Print(spin_file_num, "}}" & vbCrLf)
+        Print(spin_file_num, vbCrLf)
 
 
         result.Clear()
@@ -2369,11 +2373,11 @@ rem_pins_end:
                 End If
 
 
-                ' Constant values are bit numbers within the port: Pb5 (37) writes 5 and Px2
-                ' (1002) writes 2.
+                ' Constant values are bit numbers within the port: Pb5 (37) writes 5, Pc6 (70)
+                ' writes 6 and Px2 (1002) writes 2.
                 it = toy_pins(i).prop_pin
                 If it >= 1000 Then it -= 1000
-                If it > 31 Then it -= 32
+                If it > 31 Then it = it Mod 32
                 t &= "= " & it.ToString
                 t += StrDup(24 - Len(t), " ")
 
@@ -2615,8 +2619,9 @@ rem_pins_end:
 
         For i = 1 To toy_pin_count
             If toy_pins(i).prop_pin <> -1 Then
-                ' Only the bare signal name is written, without its duplicate suffix.
+                ' The signal name keeps its duplicate suffix, so the add finds the same record.
                 t = "add " & toy_pins(i).pin_name
+                If toy_pins(i).pin_name_index <> 0 Then t &= "." & toy_pins(i).pin_name_index.ToString
                 If toy_pins(i).prop_pin < 32 Then
                     t &= " pa" & toy_pins(i).prop_pin.ToString & vbCrLf
                 Else
@@ -3133,7 +3138,7 @@ rem_pins_end:
 
         End If
 
-        start = &H10000 + (hub_ram * 1024) - 1
+        start = &H10000 + ((hub_ram - 64) * 1024) - 1
         If hub_ram > 64 Then box("+" & (hub_ram - 64).ToString & "k Extra Hub RAM", &H10000, start)
         ' An empty label draws only a border, which closes the last box.
         box("", 0, 0)
