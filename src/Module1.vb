@@ -159,7 +159,7 @@ Module Module1
                 If a.Length = 2 Then
                     high_rom_size = Val(a(1))
                     ' Example: romsize 16 gives 65536 - 16384 = $C000, and romsize 4 gives $F000.
-                    rom_address = (65536 - (high_rom_size * 1024))
+                    rom_address = calc_rom_address()
                     last_rom_size = -1
                     custom_rom = True
                 End If
@@ -230,7 +230,6 @@ Module Module1
             Case "hub"
                 If a.Length > 1 Then
                     hub_ram = Val(a(1))
-                    config_check()
                     last_hub_ram = -1
                 End If
 
@@ -635,7 +634,7 @@ Module Module1
     ''' </summary>
     Private Function p1_config(Optional ByVal comment As String = "") As String
         ' show summary of current configuration
-        Dim dum1 As Single ' used to force single precision calualtions or integer dividend will truncate single calulation
+        Dim clock_mhz As Single ' used to force single precision calualtions or integer dividend will truncate single calulation
         Dim change As Boolean
         Dim a As String = ""
         If last_src <> sourcepath Then a &= (comment & "Source path : " & sourcepath & vbCrLf)
@@ -694,17 +693,17 @@ Module Module1
             change = True
         End If
 
-        ' Tests only that the divider is nonzero. With a divider of 0, dum1 stays 0.
-        If pll_divider And pll_divider Then
+        ' With a divider of 0, clock_mhz stays 0.
+        If pll_divider <> 0 Then
             ' Assumes a 50 MHz input clock. Example: mul 16, div 5 gives 50e6 * 16 / 5 = 160 MHz,
             ' and 80 MHz is shown as the half value.
-            dum1 = (50000000L * pll_multiplier) / pll_divider
-            dum1 = dum1 / 1000000
+            clock_mhz = (50000000L * pll_multiplier) / pll_divider
+            clock_mhz = clock_mhz / 1000000
         End If
 
         ' The clock line is shown only when the multiplier or divider changed in this call.
         If change Then
-            a &= (comment & "Clock frequency = " & dum1.ToString & " MHz (" & (dum1 / 2).ToString & " MHz)" & vbCrLf)
+            a &= (comment & "Clock frequency = " & clock_mhz.ToString & " MHz (" & (clock_mhz / 2).ToString & " MHz)" & vbCrLf)
         End If
 
         If last_leds <> invert_cog_leds Then
@@ -1063,9 +1062,7 @@ Module Module1
         x1 = x1 * 4
         For x = 0 To ba.Length - (x1 + 1)
             If x + st > &HFFFF Then
-                bad_start = ba.Length - x1
-                rom_temp = bad_start.ToString & " bytes"
-                Console.WriteLine(fname & " truncated: " & rom_temp & " past $FFFF not loaded")
+                Console.WriteLine(fname & " truncated: " & (ba.Length - x1).ToString & " bytes past $FFFF not loaded")
                 Exit For
             Else
                 rom_image(st + x) = ba(x1)
@@ -1834,8 +1831,8 @@ Module Module1
         Dim pp As String
         If Not fname.EndsWith(".p1v") Then fname &= (".p1v") ' add extension if missing
         pp = sourcepath & "\" & fname
-        If My.Computer.FileSystem.FileExists(sourcepath & "\" & fname) Then
-            Console.Write(sourcepath & "\" & fname & " already exists. Overwrite (Y or N) ?")
+        If My.Computer.FileSystem.FileExists(pp) Then
+            Console.Write(pp & " already exists. Overwrite (Y or N) ?")
             'get response
             Dim x As String
             x = Console.ReadLine()
@@ -1860,7 +1857,7 @@ Module Module1
         Print(1, "top " & top_entity_name & vbCrLf)
         ' The ROM address is recomputed from the saved size so the replayed loadhex places the
         ' image where the romsize line expects it. Example: romsize 4 gives F000.
-        rom_address = (65536 - (high_rom_size * 1024))
+        rom_address = calc_rom_address()
         Print(1, "loadhex " & destpath & "\" & strip_filename(high_rom_filename) & " " & Hex(rom_address) & vbCrLf)
         Print(1, "ver " & version.ToString & vbCrLf)
         Print(1, "cls" & vbCrLf)
@@ -1879,9 +1876,8 @@ Module Module1
         ' load project previously saved
         Dim cmd As String
         If Not fname.EndsWith(".p1v") Then fname &= ".p1v"
-        Dim fname_ As String = sourcepath & "\" & fname
         Try
-            FileOpen(1, (fname_), OpenMode.Input)
+            FileOpen(1, sourcepath & "\" & fname, OpenMode.Input)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             Exit Sub
@@ -2010,7 +2006,7 @@ Module Module1
     ''' </summary>
     Private Sub program_abort()
         Console.WriteLine("Program terminated. Press ENTER key to exit.")
-        Dim x As String = Console.ReadLine()
+        Console.ReadLine()
         End
 
     End Sub
