@@ -303,8 +303,7 @@ Module pin_manager
             End If
 
         Loop
-        Dim nFile() = {file_num}
-        FileClose(nFile)
+        FileClose(file_num)
         ' toy_filename is recorded only after a complete load; save_pins writes it into its
         ' loadtoys line.
         result.AppendLine("""" & tf & """ loaded Ok.")
@@ -1327,7 +1326,7 @@ Module pin_manager
         ix = InStr(x, ".")
 
         If ix <> 0 Then
-            pin_name_index = CInt(Val(Mid(x, ix + 1, 20)))
+            pin_name_index = Val(Mid(x, ix + 1, 20))
             x = Mid(x, 1, ix - 1)
 
         End If
@@ -1355,7 +1354,7 @@ Module pin_manager
         ix = InStr(x, ".")
 
         If ix <> 0 Then
-            pin_name_index = CInt(Val(Mid(x, ix + 1, 20)))
+            pin_name_index = Val(Mid(x, ix + 1, 20))
             x = Mid(x, 1, ix - 1)
         End If
         x = UCase(x).Trim
@@ -1793,8 +1792,7 @@ Module pin_manager
             FileOpen(file_num_toy, toy_filename, OpenMode.Output)
         Catch ex As Exception
             ' The input file is closed before returning when the output cannot be opened.
-            Dim nFile() = {file_num}
-            FileClose(nFile)
+            FileClose(file_num)
             result.AppendLine(ex.Message)
             Return False
         End Try
@@ -1823,10 +1821,8 @@ Module pin_manager
 
         Loop
 
-        Dim nFile1() = {file_num}
-        FileClose(nFile1)
-        Dim nFile2() = {file_num_toy}
-        FileClose(nFile2)
+        FileClose(file_num)
+        FileClose(file_num_toy)
 
         result.AppendLine(filename & "converted Ok")
 
@@ -2394,8 +2390,7 @@ rem_pins_end:
         Print(spin_file_num, "PUB main" & vbCrLf)
         Print(spin_file_num, vbCrLf)
 
-        Dim nFile() = {spin_file_num}
-        FileClose(nFile)
+        FileClose(spin_file_num)
         result.AppendLine(spin_filename & " build OK")
 
         Return True
@@ -2574,8 +2569,7 @@ rem_pins_end:
         t = "set_instance_assignment -name WEAK_PULL_UP_RESISTOR ON -to inp_resn" & vbCrLf
         Print(qsf_file_num, t)
 
-        Dim nFile() = {qsf_file_num}
-        FileClose(nFile)
+        FileClose(qsf_file_num)
 
         result.AppendLine(qsf_filename & " build OK")
 
@@ -2650,8 +2644,7 @@ rem_pins_end:
         Next
 
 
-        Dim nFile() = {toy_file_num}
-        FileClose(nFile)
+        FileClose(toy_file_num)
         result.AppendLine(fn & " saved OK")
 
         l = split_filename(fn, "")
@@ -2763,8 +2756,7 @@ rem_pins_end:
 
         Loop
 
-        Dim nFile() = {qsf_file_num}
-        FileClose(nFile)
+        FileClose(qsf_file_num)
 
         result.AppendLine(io.ToString & " I/O pins connected.")
         result.AppendLine(ig.ToString & " cog leds connected.")
@@ -2890,32 +2882,32 @@ rem_pins_end:
 
         s = StrDup(16, "=")
         For i = 0 To 15
-            rom_image(&HFF00 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF00 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         s = " Copyright 2015 "
         For i = 0 To 15
-            rom_image(&HFF10 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF10 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         s = " Parallax, Inc. "
         For i = 0 To 15
-            rom_image(&HFF20 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF20 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         s = StrDup(16, "-")
         For i = 0 To 15
-            rom_image(&HFF30 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF30 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         s = "www.parallax.com"
         For i = 0 To 15
-            rom_image(&HFF40 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF40 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         s = StrDup(16, "=")
         For i = 0 To 15
-            rom_image(&HFF50 + i) = CType(Asc(Mid(s, i + 1, 1)), Byte)
+            rom_image(&HFF50 + i) = Asc(Mid(s, i + 1, 1))
         Next
 
         For i = 0 To 15
