@@ -789,7 +789,7 @@ Module pin_manager
 
 
         If sp > 31 And sp < 64 Then
-            If Not (portb <> 0) Then
+            If portb = 0 Then
                 If local_debug Then
                     result.AppendLine("sp= " & sp.ToString)
                     result.AppendLine("portb=" & portb.ToString)
@@ -1047,7 +1047,7 @@ Module pin_manager
 
         ' A start pin on port B is refused when portb is zero.
         If p_idx > 31 And p_idx < 64 Then
-            If Not (portb <> 0) Then
+            If portb = 0 Then
                 If local_debug Then
                     result.AppendLine("sp= " & p_idx.ToString)
                     result.AppendLine("portb=" & portb.ToString)
@@ -1390,15 +1390,15 @@ Module pin_manager
 
         ' With per-cog settings a port counts as enabled when any cog has it.
         If asym_cogs = 0 Then
-            If Not (portb = 0) Then portb_enabled = True
-            If Not (portc = 0) Then portc_enabled = True
-            If Not (portd = 0) Then portd_enabled = True
+            If portb <> 0 Then portb_enabled = True
+            If portc <> 0 Then portc_enabled = True
+            If portd <> 0 Then portd_enabled = True
 
         Else
             For i = 0 To cogs - 1
-                If Not (asym_portb(i) = 0) Then portb_enabled = True
-                If Not (asym_portc(i) = 0) Then portc_enabled = True
-                If Not (asym_portd(i) = 0) Then portd_enabled = True
+                If asym_portb(i) <> 0 Then portb_enabled = True
+                If asym_portc(i) <> 0 Then portc_enabled = True
+                If asym_portd(i) <> 0 Then portd_enabled = True
             Next
         End If
 
@@ -1594,9 +1594,9 @@ Module pin_manager
         Next
 
         Dim p1 As Integer = 31
-        If Not (portb = 0) Then p1 = 63
-        If Not (portc = 0) Then p1 = 95
-        If Not (portd = 0) Then p1 = 127
+        If portb <> 0 Then p1 = 63
+        If portc <> 0 Then p1 = 95
+        If portd <> 0 Then p1 = 127
 
         For i = 0 To p1
 
@@ -2261,7 +2261,7 @@ rem_pins_end:
                             Return False
                         End If
 
-                        If Not (Math.Sign(v) = 1) Then
+                        If Math.Sign(v) <> 1 Then
                             result.AppendLine("Bad repeat value")
                             Return False
                         End If
@@ -3162,7 +3162,7 @@ rem_pins_end:
         t = StrDup(8, " ") & "|" & centre(x, ll) & "|"
         result.AppendLine(t)
 
-        If Not (m2 = "") Then
+        If m2 <> "" Then
 
 
             t = StrDup(8, " ") & "|" & centre(m2, ll) & "|"
@@ -3224,9 +3224,9 @@ rem_pins_end:
         result.AppendLine("Total Free pins = " & free_pin_count.ToString)
         result.AppendLine("  PortA usage = " & porta_usage.ToString)
 
-        If Not (p1 = 0) Then result.AppendLine("  PortB usage = " & portb_usage.ToString)
-        If Not (p2 = 0) Then result.AppendLine("  PortC usage = " & portc_usage.ToString)
-        If Not (p3 = 0) Then result.AppendLine("  PortD usage = " & portd_usage.ToString)
+        If p1 <> 0 Then result.AppendLine("  PortB usage = " & portb_usage.ToString)
+        If p2 <> 0 Then result.AppendLine("  PortC usage = " & portc_usage.ToString)
+        If p3 <> 0 Then result.AppendLine("  PortD usage = " & portd_usage.ToString)
 
         result.AppendLine("First available pin = " & port_pin(free_pin_list(1)).ToString)
 
@@ -3247,7 +3247,7 @@ rem_pins_end:
 
             basic_str = cogs.ToString & " x Cogs each with "
             basic_str &= counters.ToString & " x counters "
-            If Not (video = 0) Then
+            If video <> 0 Then
 
                 basic_str &= " + video "
 
@@ -3255,17 +3255,17 @@ rem_pins_end:
 
             basic_str &= ", @ " & (clkfreq / 1000000).ToString & " MHz "
             basic_str &= " & " & hub_ram.ToString & "k Hub RAM "
-            If Not (portb = 0) Then
+            If portb <> 0 Then
                 basic_str &= vbCrLf & ": PortB "
 
             End If
 
-            If Not (portc = 0) Then
+            If portc <> 0 Then
                 basic_str &= ": PortC"
 
             End If
 
-            If Not (portd = 0) Then
+            If portd <> 0 Then
                 basic_str &= ": PortD"
 
             End If
@@ -3282,22 +3282,22 @@ rem_pins_end:
                 basic_str &= asym_counters(i).ToString & " x counters "
 
 
-                If Not (asym_video(i) = 0) Then
+                If asym_video(i) <> 0 Then
                     basic_str &= " + video "
 
                 End If
 
-                If Not (asym_portb(i) = 0) Then
+                If asym_portb(i) <> 0 Then
                     basic_str &= ": PortB "
 
                 End If
 
-                If Not (asym_portc(i) = 0) Then
+                If asym_portc(i) <> 0 Then
                     basic_str &= ": PortC "
 
                 End If
 
-                If Not (asym_portd(i) = 0) Then
+                If asym_portd(i) <> 0 Then
                     basic_str &= ": PortD "
 
                 End If
