@@ -12,12 +12,12 @@ Module Tests
 
     Function Main() As Integer
         Dim tests() As Action = {
-            AddressOf j1_start_shows_title_and_runs_arguments, AddressOf j1_start_names_every_missing_file,
-            AddressOf j2_help_unknown_command_and_bye, AddressOf j3_settings_print_only_what_changed,
-            AddressOf j3_config_check_limits, AddressOf j4_projects_save_replay_and_list,
-            AddressOf j5_rom_image_commands, AddressOf j6_makerom_reads_back_the_same_bytes,
-            AddressOf j7_build_edits_the_templates, AddressOf j7_build_offers_to_save_a_modified_rom,
-            AddressOf j7_builders_follow_portb_video_and_counters, AddressOf j8_paths}
+            AddressOf start_shows_title_and_runs_arguments, AddressOf start_names_every_missing_file,
+            AddressOf help_unknown_command_and_bye, AddressOf settings_print_only_what_changed,
+            AddressOf config_check_limits, AddressOf projects_save_replay_and_list,
+            AddressOf rom_image_commands, AddressOf makerom_reads_back_the_same_bytes,
+            AddressOf build_edits_the_templates, AddressOf build_offers_to_save_a_modified_rom,
+            AddressOf builders_follow_portb_video_and_counters, AddressOf paths_are_set_shown_and_used}
         For Each t In tests
             Try
                 t()
@@ -76,28 +76,28 @@ Module Tests
         Next
     End Sub
 
-    Sub j1_start_shows_title_and_runs_arguments()
-        Dim dir = layout("j1")
+    Sub start_shows_title_and_runs_arguments()
+        Dim dir = layout("start")
         Dim r = run(dir, "bye").Split(">"c)
         has(r(0), "P1V Toolbox", "Source path : " & dir, "Destination : " & dir & "/test")
         If r.Length <> 2 Then Throw New Exception("expected one prompt, got " & (r.Length - 1))
     End Sub
 
-    Sub j1_start_names_every_missing_file()
-        Dim r = run(layout("j1m", "cog.v", "tim.inc"))
+    Sub start_names_every_missing_file()
+        Dim r = run(layout("missing", "cog.v", "tim.inc"))
         has(r, "Missing ""cog.v""", "Missing ""tim.inc""")
         lacks(r, "Missing ""dig.v""", "P1V Toolbox")
     End Sub
 
-    Sub j2_help_unknown_command_and_bye()
-        Dim r = run(layout("j2"), "?", "cls", "frobnicate", "bye", "cogs 3").Split(">"c)
+    Sub help_unknown_command_and_bye()
+        Dim r = run(layout("help"), "?", "cls", "frobnicate", "bye", "cogs 3").Split(">"c)
         has(r(1), "makerom  Make .hex high tom file", "files    List saved projects")
         has(r(3), "??? Unknown command  ???")
         If r.Length <> 5 Then Throw New Exception("bye did not end the program")
     End Sub
 
-    Sub j3_settings_print_only_what_changed()
-        Dim r = run(layout("j3"), "target de2", "cogs 4", "mul 20", "video off", "leds maybe", "romsize 4", "rom myrom", "=", "mul 43", "mul x", "bye").Split(">"c)
+    Sub settings_print_only_what_changed()
+        Dim r = run(layout("settings"), "target de2", "cogs 4", "mul 20", "video off", "leds maybe", "romsize 4", "rom myrom", "=", "mul 43", "mul x", "bye").Split(">"c)
         has(r(1), "Target : Terasic DE2-115", "Configuration device : EPCQ64")
         If r(2).Trim() <> "Cogs = 4" Then Throw New Exception("cogs 4 printed:" & vbLf & r(2))
         has(r(3), "PLL multipler = 20", "Clock frequency = 200 MHz (100 MHz)")
@@ -110,8 +110,8 @@ Module Tests
         has(r(10), "PLL multipler = 0")
     End Sub
 
-    Sub j3_config_check_limits()
-        Dim r = run(layout("j3c"), "cogs 0", "cogs 9", "ctr 4", "hub 40", "hub 48", "hub 60", "video off", "ctr 6", "build", "n", "bye").Split(">"c)
+    Sub config_check_limits()
+        Dim r = run(layout("limits"), "cogs 0", "cogs 9", "ctr 4", "hub 40", "hub 48", "hub 60", "video off", "ctr 6", "build", "n", "bye").Split(">"c)
         has(r(1), "Minimum is 1 cog", "Cogs = 1")
         has(r(2), "Maximum is 8 cogs", "Cogs = 8")
         has(r(3), "Maximum of 2 counters per cog with Video enabled")
@@ -123,8 +123,8 @@ Module Tests
         has(r(9), "ROM modified.")
     End Sub
 
-    Sub j4_projects_save_replay_and_list()
-        Dim dir = layout("j4")
+    Sub projects_save_replay_and_list()
+        Dim dir = layout("projects")
         Dim r = run(dir, "new demo", "mul 20", "text c100 abc", "makerom myrom 16", "save demo", "mul 24", "save demo", "n", "files", "bye").Split(">"c)
         has(r(1), "unscrambled.hex .. @$C000 96 bytes .. Ok", "Project name : demo", "PLL multipler = 16")
         has(r(5), "demo.p1v saved")
@@ -137,8 +137,8 @@ Module Tests
         has(r(2), "C100: 61 62 63 00")
     End Sub
 
-    Sub j5_rom_image_commands()
-        Dim dir = layout("j5")
+    Sub rom_image_commands()
+        Dim dir = layout("rom")
         File.WriteAllBytes(dir & "/prog.binary", Text.Encoding.ASCII.GetBytes(StrDup(24, "h") & "BIN!DATA"))
         Dim r = run(dir, "loadhex " & dir & "/hub_rom_low e000", "dump e000 e00f", "loadbin " & dir & "/prog f000", "spin",
                     "zspin", "text c100 hello world", "text f800 boot", "zboot", "runner", "dump f123", "zall", "dump", "dump c000 zz", "runner", "bye").Split(">"c)
@@ -157,8 +157,8 @@ Module Tests
         has(r(14), "FF80:")
     End Sub
 
-    Sub j6_makerom_reads_back_the_same_bytes()
-        Dim dir = layout("j6")
+    Sub makerom_reads_back_the_same_bytes()
+        Dim dir = layout("makerom")
         Dim r = run(dir, "ver 7", "zall", "text c000 rom", "makerom myrom 16", "makerom small 4", "makerom myrom", "zall",
                     "loadhex " & dir & "/test/myrom", "dump c000 c00f", "dump fff0 ffff", "dest " & dir & "/none", "makerom bad 16", "bye").Split(">"c)
         has(r(4), "Propeller Version updated", dir & "/test\myrom.hex saved in 16384 bytes.")
@@ -174,8 +174,8 @@ Module Tests
         End If
     End Sub
 
-    Sub j7_build_edits_the_templates()
-        Dim dir = layout("j7")
+    Sub build_edits_the_templates()
+        Dim dir = layout("build")
         Dim r = run(dir, "cogs 4", "mul 20", "div 4", "top mytop", "leds on", "hub 48", "build", "bye")
         has(r, "Build complete.")
         Dim t = dir & "/test/"
@@ -193,20 +193,20 @@ Module Tests
         has(File.ReadAllText(dir & "/_cog.txt"), " 527 |line 527 pin_out")
     End Sub
 
-    Sub j7_build_offers_to_save_a_modified_rom()
-        Dim dir = layout("j7r")
+    Sub build_offers_to_save_a_modified_rom()
+        Dim dir = layout("buildrom")
         Dim r = run(dir, "new demo", "text c100 abc", "build", "n", "build", "y", "zall", "loadhex " & dir & "/test/unscrambled", "dump c100 c10f", "bye").Split(">"c)
         has(r(3), "ROM modified. Save as """ & dir & "/test\unscrambled.hex""", "Build terminated.")
         lacks(r(3), "build OK")
         has(r(4), "unscrambled.hex saved in 16384 bytes.", "Build complete.")
         has(r(7), "C100: 61 62 63 00")
-        dir = layout("j7f")
+        dir = layout("buildfail")
         Directory.CreateDirectory(dir & "/test/unscrambled.hex")
         lacks(run(dir, "text c100 abc", "build", "y", "bye"), "Build complete.")
     End Sub
 
-    Sub j7_builders_follow_portb_video_and_counters()
-        Dim dir = layout("j7b")
+    Sub builders_follow_portb_video_and_counters()
+        Dim dir = layout("builders")
         Dim t = dir & "/test/"
         has(run(dir, "portb on", "video off", "ctr 4", "build", "bye"), "Build complete.")
         lacks(String.Join(",", Directory.GetFiles(t)), "hub_rom_low.hex")
@@ -224,9 +224,9 @@ Module Tests
         has(File.ReadAllText(t & "cog.v"), "// line 153 counters  // <=- ", "// line 346 ctra", "// line 362 ctrb phsb", "assign  pin_out = (outa | vid_pin_out) & dira;")
     End Sub
 
-    Sub j8_paths()
-        Dim dir = layout("j8")
-        Dim other = layout("j8o")
+    Sub paths_are_set_shown_and_used()
+        Dim dir = layout("paths")
+        Dim other = layout("otherpaths")
         Dim r = run(dir, "src " & other, "dest " & other & "/out", "path", "build", "cogs 3", "save p8", "cogs 5", "p8", "bye").Split(">"c)
         has(r(1), "Source path : " & other)
         has(r(2), "Destination : " & other & "/out")
